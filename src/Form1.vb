@@ -1,5 +1,6 @@
 Imports System.Threading
 Imports C1.C1Zip
+Imports Google.Apis.Drive.v3
 ''' <summary>
 ''' Does all its work in Form1_Load and ends the process there, so the form is never used
 ''' interactively; btnStart stays hidden.
@@ -7,6 +8,10 @@ Imports C1.C1Zip
 Public Class Form1
     Public frmProgress1 As frmProgress
     Public ApplicationFolder As String
+    Public tempDLLocation, ApplicationName, dlProgress As String
+    Public OverallProgress As Double
+    Private DownloadedZip As String
+    Private DriveService1 As DriveService
 
     Private Sub Button1_Click(sender As Object, e As EventArgs) Handles btnStart.Click
         Cursor = Cursors.WaitCursor
@@ -63,14 +68,15 @@ Public Class Form1
             Cursor = Cursors.WaitCursor
             ' The installed files are zipped before KillDLLs and extraction, so the backup holds
             ' the version being replaced.
-            DownloadFile(Version)
-            frmProgress1.lblMessageLabel.Text = "Creating Backup..."
-            My.Application.DoEvents()
-            ZipFiles(ApplicationFolder)
-            frmProgress1.lblMessageLabel.Text = "Extracting Update..."
-            My.Application.DoEvents()
-            KillDLLs()
-            ExtractZip(ApplicationFolder)
+            If DownloadFile(Version) Then
+                frmProgress1.lblMessageLabel.Text = "Creating Backup..."
+                My.Application.DoEvents()
+                ZipFiles(ApplicationFolder)
+                frmProgress1.lblMessageLabel.Text = "Extracting Update..."
+                My.Application.DoEvents()
+                KillDLLs()
+                ExtractZip(ApplicationFolder)
+            End If
 
 
         ElseIf TrackCount.Count = 2 Or TrackCount.Count = 3 Then
@@ -221,6 +227,121 @@ UpdateErrHandler:
         MsgBox(Err().Description)
         Exit Sub
     End Sub
+
+    ''' <summary>
+    ''' Fetches Version.zip from tempDLLocation (a web address or a folder) to a temporary file,
+    ''' feeding dlProgress for Timer1. On failure the user is told and False is returned.
+    ''' </summary>
+    Private Function DownloadFile(Version As String) As Boolean
+        Try
+            Dim failure As Exception = Nothing
+            Dim finished As Boolean
+            DownloadedZip = IO.Path.Combine(IO.Path.GetTempPath(), "AutoUpdate " & Version & ".zip")
+            Using client As New Net.WebClient
+                AddHandler client.DownloadProgressChanged, Sub(s, e) dlProgress = e.ProgressPercentage.ToString
+                AddHandler client.DownloadFileCompleted, Sub(s, e)
+                                                             failure = e.Error
+                                                             finished = True
+                                                         End Sub
+                frmProgress1.ProgressBar1.Visible = True
+                Timer1.Start()
+                client.DownloadFileAsync(New Uri(tempDLLocation.TrimEnd("\"c, "/"c) & "/" & Version & ".zip"), DownloadedZip)
+                Do Until finished
+                    My.Application.DoEvents()
+                    Thread.Sleep(10)
+                Loop
+            End Using
+            If failure IsNot Nothing Then Throw failure
+            dlProgress = "100"
+            Return True
+        Catch ex As Exception
+            ErrorMessage("DownloadFile" & vbCrLf & ex.Message)
+            Return False
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' Zips the files standing directly in Folder into a new zip in its Backups\ folder.
+    ''' </summary>
+    Private Sub ZipFiles(Folder As String)
+        Try
+            Dim z As New C1ZipFile
+            My.Computer.FileSystem.CreateDirectory(Folder & "\Backups\")
+            z.Create(Folder & "\Backups\Backup " & Now.ToString("yyyy-MM-dd HHmmss") & ".zip")
+            For Each f In IO.Directory.GetFiles(Folder)
+                z.Entries.Add(f)
+            Next
+        Catch ex As Exception
+            ErrorMessage("ZipFiles" & vbCrLf & ex.Message)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Deletes the application folder's .dll files, so that the update replaces them.
+    ''' </summary>
+    Private Sub KillDLLs()
+        Try
+            For Each f In IO.Directory.GetFiles(ApplicationFolder, "*.dll")
+                IO.File.Delete(f)
+            Next
+        Catch ex As Exception
+            ErrorMessage("KillDLLs" & vbCrLf & ex.Message)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Extracts the downloaded update into Folder, replacing the files that are there.
+    ''' </summary>
+    Private Sub ExtractZip(Folder As String)
+        Try
+            Dim z As New C1ZipFile
+            z.Open(DownloadedZip)
+            z.Entries.ExtractFolder(Folder)
+        Catch ex As Exception
+            ErrorMessage("ExtractZip" & vbCrLf & ex.Message)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Signs in to Google Drive as the service account whose key file, GoogleDriveKey.json, lies
+    ''' beside the program. AUTOUPDATE_DRIVE_URL, when set, replaces Google's Drive address.
+    ''' </summary>
+    Private Sub InitializeGoogleApi()
+        Dim initializer As New Google.Apis.Services.BaseClientService.Initializer
+        initializer.HttpClientInitializer = Google.Apis.Auth.OAuth2.CredentialFactory.FromFile(Of Google.Apis.Auth.OAuth2.ServiceAccountCredential)(GetAppPath() & "\GoogleDriveKey.json").ToGoogleCredential().CreateScoped(DriveService.Scope.DriveFile)
+        initializer.ApplicationName = "AutoUpdate"
+        If Environ("AUTOUPDATE_DRIVE_URL") <> "" Then initializer.BaseUri = Environ("AUTOUPDATE_DRIVE_URL")
+        DriveService1 = New DriveService(initializer)
+    End Sub
+
+    ''' <summary>
+    ''' Uploads the zip to Google Drive as "UMID zip name", so that backups of different machines
+    ''' stay apart.
+    ''' </summary>
+    Private Sub UploadZipFile(ZipPath As String, UMID As String)
+        Try
+            Dim body As New Data.File
+            body.Name = UMID & " " & ZipPath.Substring(ZipPath.LastIndexOfAny("\/".ToCharArray()) + 1)
+            Using stream As New IO.FileStream(ZipPath, IO.FileMode.Open, IO.FileAccess.Read)
+                Dim progress = DriveService1.Files.Create(body, stream, "application/zip").Upload()
+                If progress.Exception IsNot Nothing Then Throw progress.Exception
+            End Using
+        Catch ex As Exception
+            ErrorMessage("UploadZipFile" & vbCrLf & ex.Message)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' The folder of this executable.
+    ''' </summary>
+    Function GetAppPath() As String
+        Return My.Application.Info.DirectoryPath
+    End Function
+
+    Function NullCheckStr(Value As Object) As String
+        If Value Is Nothing Then Return ""
+        Return Value.ToString
+    End Function
 
     Sub ErrorMessage(Method As String)
         MsgBox("Error in Method: " & Method & vbCrLf)
