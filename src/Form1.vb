@@ -308,7 +308,8 @@ UpdateErrHandler:
     ''' </summary>
     Private Sub InitializeGoogleApi()
         Dim initializer As New Google.Apis.Services.BaseClientService.Initializer
-        initializer.HttpClientInitializer = Google.Apis.Auth.OAuth2.CredentialFactory.FromFile(Of Google.Apis.Auth.OAuth2.ServiceAccountCredential)(GetAppPath() & "\GoogleDriveKey.json").ToGoogleCredential().CreateScoped(DriveService.Scope.DriveFile)
+        Dim credential = Google.Apis.Auth.OAuth2.CredentialFactory.FromFile(Of Google.Apis.Auth.OAuth2.ServiceAccountCredential)(GetAppPath() & "\GoogleDriveKey.json")
+        initializer.HttpClientInitializer = credential.ToGoogleCredential().CreateScoped(DriveService.Scope.DriveFile)
         initializer.ApplicationName = "AutoUpdate"
         If Environ("AUTOUPDATE_DRIVE_URL") <> "" Then initializer.BaseUri = Environ("AUTOUPDATE_DRIVE_URL")
         DriveService1 = New DriveService(initializer)
