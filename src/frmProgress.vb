@@ -3,13 +3,12 @@ Public Class frmProgress
     Public CurIteration As Integer
     Public UseTimer As Boolean = True
     Private Sub Timer1_Tick(sender As Object, e As EventArgs) Handles Timer1.Tick
-        ' The bar is held at 99 at most; the close check below runs only while the bar is under
-        ' that.
-        If ProgressBar1.Value + 1 > 99 Then
+        ' The bar is held at 99 until the work is done; it then fills and the form closes.
+        If ProgressBar1.Value + 1 > 99 And CurIteration <> TotalIterations Then
             ProgressBar1.Value = 99
             My.Application.DoEvents()
         Else
-            If CurIteration / TotalIterations > (ProgressBar1.Value + 1) / 100 Then
+            If CurIteration / TotalIterations < (ProgressBar1.Value + 1) / 100 Then
                 ' Do Nothing
             Else
                 ProgressBar1.Value = ProgressBar1.Value + 1
