@@ -136,9 +136,8 @@ Public Class Form1
         startInfo.UseShellExecute = True
         startInfo.WindowStyle = System.Diagnostics.ProcessWindowStyle.Normal
         Dim proc As Process = Process.Start(startInfo)
-        ' The batch file is not waited for; this one-second pause is all that separates its start
-        ' from the service stops.
-        Threading.Thread.Sleep(1000)
+        ' The services are stopped only once the batch file has granted access and ended.
+        proc.WaitForExit()
 
         Call InitializeGoogleApi()
         Dim s1 As New System.ServiceProcess.ServiceController("MSSQL$SQLEXPRESS")
@@ -199,11 +198,16 @@ Public Class Form1
         frmProgress1.lblMessageLabel.Text = "Restarting SQL Service...."
         s1.Start()
         s2.Start()
+        ' Status keeps what it last read until Refresh.
+        s1.Refresh()
         Do Until s1.Status.Equals(ServiceProcess.ServiceControllerStatus.Running)
             Thread.Sleep(100)
+            s1.Refresh()
         Loop
+        s2.Refresh()
         Do Until s2.Status.Equals(ServiceProcess.ServiceControllerStatus.Running)
             Thread.Sleep(100)
+            s2.Refresh()
         Loop
         Exit Sub
 UpdateErrHandler:
@@ -225,7 +229,12 @@ UpdateErrHandler:
             Resume Next
         End If
         MsgBox(Err().Description)
-        Exit Sub
+        ' Any other error still starts both services again, ignoring errors from that.
+        Resume StartServices
+StartServices:
+        On Error Resume Next
+        s1.Start()
+        s2.Start()
     End Sub
 
     ''' <summary>

@@ -9,6 +9,7 @@ Public Class JobTests
     Private ReadOnly DownloadFolder As String = Path.Combine(Root, "download")
     Private ReadOnly Uploads As String = Path.Combine(Root, "uploads")
     Private Drive As Process
+    Private StoppedServices As String = ""
 
     Public Sub New()
         Directory.CreateDirectory(AppFolder)
@@ -47,6 +48,7 @@ Public Class JobTests
         start.RedirectStandardOutput = True
         start.EnvironmentVariables("MONO_IOMAP") = "all"
         start.EnvironmentVariables("AUTOUPDATE_DRIVE_URL") = "http://127.0.0.1:8765/"
+        start.EnvironmentVariables("STANDIN_STOPPED_SERVICES") = StoppedServices
         Using program = Process.Start(start)
             Dim output = program.StandardOutput.ReadToEndAsync()
             For wait = 1 To 90
@@ -136,11 +138,22 @@ Public Class JobTests
     Public Sub BackupJobUploadsTheOnlyDatabasePair()
         StartDrive("Rhino1100")
         Directory.CreateDirectory(Path.Combine(Root, "C:", "RhinoDB Backups"))
+        ' SQLWriter is stopped already, and the batch file takes two seconds.
+        StoppedServices = "SQLWriter"
+        File.WriteAllText(Path.Combine(Root, "TakeOwnershipOfRhinoDB.bat"), "#!/bin/sh" & vbLf & "sleep 2" & vbLf & "echo Permissions granted" & vbLf)
         Dim output = Run("C:\RhinoDB", "UMID7")
         Dim upload = Directory.GetFiles(Uploads).Single()
         Assert.StartsWith("UMID7 RhinoDB ", Path.GetFileName(upload))
         Assert.Equal({"Rhino1100.mdf", "Rhino1100_log.ldf"}, Entries(upload).Keys)
         Assert.Single(Directory.GetFiles(Path.Combine(Root, "C:", "RhinoDB Backups"), "RhinoDB *.zip"))
         Assert.Contains("Service SQLWriter started", output)
+        Assert.InRange(output.IndexOf("Permissions granted"), 0, output.IndexOf("Service MSSQL$SQLEXPRESS stopped"))
+        ' Without its log file the backup stops with a message, and the services still start again.
+        For Each folder In {"C:\RhinoDB\", "C:/RhinoDB/"}
+            File.Delete(Path.Combine(Root, folder & "Rhino1100_log.ldf"))
+        Next
+        output = Run("C:\RhinoDB", "UMID7")
+        Assert.Single(Directory.GetFiles(Uploads))
+        Assert.Contains("Service MSSQL$SQLEXPRESS started", output)
     End Sub
 End Class

@@ -8,22 +8,40 @@ Namespace System.ServiceProcess
         Running = 4
     End Enum
 
-    ' Each service starts Running; Stop and Start change its status and print a line.
+    ' Each service starts Running, or Stopped if STANDIN_STOPPED_SERVICES names it; Stop and Start
+    ' change its state and print a line. As on Windows, Status keeps the state it first read until
+    ' Refresh.
     Public Class ServiceController
+        Private Shared ReadOnly States As New Dictionary(Of String, ServiceControllerStatus)
         Private ReadOnly ServiceName As String
-        Public Status As ServiceControllerStatus = ServiceControllerStatus.Running
+        Private Read As ServiceControllerStatus?
 
         Public Sub New(name As String)
             ServiceName = name
+            If Not States.ContainsKey(name) Then
+                Dim stopped = (" " & Environ("STANDIN_STOPPED_SERVICES") & " ").Contains(" " & name & " ")
+                States(name) = If(stopped, ServiceControllerStatus.Stopped, ServiceControllerStatus.Running)
+            End If
+        End Sub
+
+        Public ReadOnly Property Status As ServiceControllerStatus
+            Get
+                If Read Is Nothing Then Read = States(ServiceName)
+                Return Read
+            End Get
+        End Property
+
+        Public Sub Refresh()
+            Read = Nothing
         End Sub
 
         Public Sub [Stop]()
-            Status = ServiceControllerStatus.Stopped
+            States(ServiceName) = ServiceControllerStatus.Stopped
             Console.WriteLine("Service " & ServiceName & " stopped")
         End Sub
 
         Public Sub Start()
-            Status = ServiceControllerStatus.Running
+            States(ServiceName) = ServiceControllerStatus.Running
             Console.WriteLine("Service " & ServiceName & " started")
         End Sub
     End Class
