@@ -113,7 +113,7 @@ Public Class Form1
                 Process.Start(ApplicationFolder & "\RhinoFab.exe")
             End If
         Else
-            Process.Start(ApplicationFolder & "\" & ApplicationName)
+            Process.Start(If(ApplicationFolder = "", ApplicationName, ApplicationFolder & "\" & ApplicationName))
         End If
         End
     End Sub

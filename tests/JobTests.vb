@@ -97,9 +97,9 @@ Public Class JobTests
         AssertStarted()
     End Sub
 
-    Private Sub AssertStarted()
+    Private Sub AssertStarted(Optional folder As String = Nothing)
         For tries = 1 To 50
-            If File.Exists(Path.Combine(AppFolder, "started")) Then Return
+            If File.Exists(Path.Combine(If(folder, AppFolder), "started")) Then Return
             Threading.Thread.Sleep(100)
         Next
         Assert.Fail("the application was not started")
@@ -155,5 +155,15 @@ Public Class JobTests
         output = Run("C:\RhinoDB", "UMID7")
         Assert.Single(Directory.GetFiles(Uploads))
         Assert.Contains("Service MSSQL$SQLEXPRESS started", output)
+    End Sub
+
+    <Fact>
+    Public Sub BackupJobWithANameStartsTheApplicationFromTheWorkingFolder()
+        StartDrive("RhinoFab")
+        Directory.CreateDirectory(Path.Combine(Root, "C:", "RhinoDB Backups"))
+        File.Copy(Path.Combine(AppFolder, "app.sh"), Path.Combine(Root, "app.sh"))
+        Run("C:\RhinoDB", "UMID3", "app.sh")
+        Assert.StartsWith("UMID3 RhinoDB ", Path.GetFileName(Directory.GetFiles(Uploads).Single()))
+        AssertStarted(Root)
     End Sub
 End Class
