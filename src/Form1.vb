@@ -13,7 +13,7 @@ Public Class Form1
     Private DownloadedZip As String
     Private DriveService1 As DriveService
 
-    Private Sub Button1_Click(sender As Object, e As EventArgs) Handles btnStart.Click
+    Private Sub btnStart_Click(sender As Object, e As EventArgs) Handles btnStart.Click
         Cursor = Cursors.WaitCursor
 
         Cursor = Cursors.Default

@@ -23,7 +23,7 @@ Public Class frmProgress
     ''' <summary>
     ''' Load reads UseTimer, so callers must set it before Show.
     ''' </summary>
-    Private Sub frmProgrss_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Private Sub frmProgress_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         If UseTimer Then
             Timer1.Interval = 10 ' milisaniye
             Timer1.Enabled = True
