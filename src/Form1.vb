@@ -21,7 +21,7 @@ Public Class Form1
 
     Private Sub Form1_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         Dim Version As String
-        Dim TrackCount As New ArrayList
+        Dim UpdateInfoLines As New ArrayList
         Dim CallUpload As Boolean
         Dim strData As String
         ' UpdateInfo.txt must sit beside this executable; if it is missing, an error is raised
@@ -31,7 +31,7 @@ Public Class Form1
             ' Reading stops at the first line that NullCheckStr turns into "", so a blank line
             ' hides every line after it from the count below.
             Do Until strData = ""
-                TrackCount.Add(strData)
+                UpdateInfoLines.Add(strData)
                 strData = NullCheckStr(strReader.ReadLine)
             Loop
         End Using
@@ -40,18 +40,18 @@ Public Class Form1
         ' application name. 6 lines: database folder and UMID, then those four. 2 lines: database
         ' folder and UMID only; 3 adds the application name. Any other count runs nothing but
         ' still tries to launch the application.
-        If TrackCount.Count = 4 Or TrackCount.Count = 6 Then
-            If TrackCount.Count = 6 Then
-                Version = TrackCount(2)
-                tempDLLocation = TrackCount(3)
-                ApplicationFolder = TrackCount(4)
-                ApplicationName = TrackCount(5)
+        If UpdateInfoLines.Count = 4 Or UpdateInfoLines.Count = 6 Then
+            If UpdateInfoLines.Count = 6 Then
+                Version = UpdateInfoLines(2)
+                tempDLLocation = UpdateInfoLines(3)
+                ApplicationFolder = UpdateInfoLines(4)
+                ApplicationName = UpdateInfoLines(5)
                 CallUpload = True
-            ElseIf TrackCount.Count = 4 Then
-                Version = TrackCount(0)
-                tempDLLocation = TrackCount(1)
-                ApplicationFolder = TrackCount(2)
-                ApplicationName = TrackCount(3)
+            ElseIf UpdateInfoLines.Count = 4 Then
+                Version = UpdateInfoLines(0)
+                tempDLLocation = UpdateInfoLines(1)
+                ApplicationFolder = UpdateInfoLines(2)
+                ApplicationName = UpdateInfoLines(3)
                 CallUpload = False
             End If
             frmProgress1 = New frmProgress
@@ -79,7 +79,7 @@ Public Class Form1
             End If
 
 
-        ElseIf TrackCount.Count = 2 Or TrackCount.Count = 3 Then
+        ElseIf UpdateInfoLines.Count = 2 Or UpdateInfoLines.Count = 3 Then
             If frmProgress1 Is Nothing Then
                 frmProgress1 = New frmProgress
                 frmProgress1.UseTimer = False
@@ -93,15 +93,15 @@ Public Class Form1
                 frmProgress1.Refresh()
                 My.Application.DoEvents()
             End If
-            If TrackCount.Count = 3 Then
-                ApplicationName = TrackCount(2)
+            If UpdateInfoLines.Count = 3 Then
+                ApplicationName = UpdateInfoLines(2)
             End If
             CallUpload = True
         End If
         ' In 6-line mode the database backup runs after the update has been extracted; its
         ' arguments are always the first two lines.
         If CallUpload Then
-            UploadDatabases(TrackCount(0), TrackCount(1))
+            UploadDatabases(UpdateInfoLines(0), UpdateInfoLines(1))
         End If
         Cursor = Cursors.Default
         ' With no name and no folder, as in 2-line mode, there is nothing to launch, so the user
