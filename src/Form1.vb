@@ -360,8 +360,8 @@ StartServices:
     Private Sub Timer1_Tick(sender As Object, e As EventArgs) Handles Timer1.Tick
         ' The download fills only half the bar: dlProgress "60" shows 30.
         OverallProgress = Val(dlProgress) / 2
-        frmProgress1.CurIteration = Val(OverallProgress)
-        frmProgress1.ProgressBar1.Value = Val(OverallProgress)
+        frmProgress1.CurIteration = OverallProgress
+        frmProgress1.ProgressBar1.Value = OverallProgress
         frmProgress1.ProgressBar1.Refresh()
         If dlProgress = "100" Then
             Exit Sub
